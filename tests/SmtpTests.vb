@@ -82,11 +82,7 @@ Public Class SmtpTests
 
     <Fact>
     Public Sub FailedSendsReturnTheErrorAndClearTheSettings()
-        Dim probe As New TcpListener(Net.IPAddress.Loopback, 0)
-        probe.Start()
-        Dim closedPort As Integer = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
-        probe.Stop()
-
+        Dim closedPort As Integer = FreePort()
         Dim mail As BelsaRio = MailTo(closedPort)
         Dim result As String = mail.verzenden()
         Assert.Contains("Fout op regel: 720" & vbCrLf, result)

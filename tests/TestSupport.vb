@@ -15,6 +15,16 @@ Module TestSupport
     End Function
 
     ''' <summary>
+    ''' A port of this machine where nothing listens, at least for now.
+    ''' </summary>
+    Function FreePort() As Integer
+        Dim probe As New TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        FreePort = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+    End Function
+
+    ''' <summary>
     ''' Waits for the single .eml that a send left in the folder and parses it.
     ''' </summary>
     Function SingleMessage(folder As String) As MimeKit.MimeMessage
@@ -38,10 +48,7 @@ Public Class SmtpStubFixture
     Private ReadOnly stub As Process
 
     Public Sub New()
-        Dim probe As New TcpListener(Net.IPAddress.Loopback, 0)
-        probe.Start()
-        Port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
-        probe.Stop()
+        Port = FreePort()
         Dim root As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
         Do Until Directory.Exists(Path.Combine(root.FullName, "stubs"))
             root = root.Parent
