@@ -20,11 +20,15 @@ Public Class PickupTests
         Return SingleMessage(outbox)
     End Function
 
+    Private Function PartWithId(message As MimeKit.MimeMessage, contentId As String) As MimeKit.MimePart
+        Return Assert.Single(message.BodyParts.OfType(Of MimeKit.MimePart)().Where(Function(p) p.ContentId = contentId))
+    End Function
+
     ''' <summary>
     ''' The type and decoded content of the one part with this Content-ID.
     ''' </summary>
     Private Function InlinePart(message As MimeKit.MimeMessage, contentId As String) As String
-        Dim part As MimeKit.MimePart = Assert.Single(message.BodyParts.OfType(Of MimeKit.MimePart)().Where(Function(p) p.ContentId = contentId))
+        Dim part As MimeKit.MimePart = PartWithId(message, contentId)
         Return part.ContentType.MimeType & " " & New StreamReader(part.Content.Open()).ReadToEnd()
     End Function
 
@@ -121,7 +125,7 @@ Public Class PickupTests
         Assert.Equal("text/richtext {\rtf1 rijk}", InlinePart(message, "alternate-rtf"))
         Assert.Equal("image/jpeg JPG", InlinePart(message, "att-pic.BACKGROUND.jpg@IXTETIA"))
         For Each view In {"alternate-txt", "alternate-html", "alternate-rtf"}
-            Assert.Equal(MimeKit.ContentEncoding.Base64, message.BodyParts.OfType(Of MimeKit.MimePart)().Single(Function(p) p.ContentId = view).ContentTransferEncoding)
+            Assert.Equal(MimeKit.ContentEncoding.Base64, PartWithId(message, view).ContentTransferEncoding)
         Next
         Assert.False(File.Exists(text))
         Assert.False(File.Exists(rich))
