@@ -205,8 +205,8 @@ Public Class BelsaRio
         Dim sreturn As String
         sreturn = ""
         plaatjesfolder = s
-        ' An empty argument becomes "\".
-        If Right(plaatjesfolder, 1) <> "\" Then plaatjesfolder = plaatjesfolder & "\"
+        ' An empty argument stays empty, so no folder is deleted after the send.
+        If plaatjesfolder <> "" And Right(plaatjesfolder, 1) <> "\" Then plaatjesfolder = plaatjesfolder & "\"
         Return sreturn
     End Function
     Public Function setstringnabody(ByVal s As String) As String
@@ -806,6 +806,7 @@ L0:
         Dim sbcclijst As String
         Dim sbodyfull As String
         Dim smediatype As String
+        Dim instellingen As Configuration.KeyValueConfigurationCollection
 
         Try
             If verifiedlic = False Then
@@ -901,6 +902,7 @@ L0:
                     sreturn = "Bestand: " & bodybestandslocatie & " niet gevonden."
                     ' This Return, and those after the alternate views, leave without passing
                     ' FINISH, so initmij is not called and this message's fields stay set.
+                    mlk.Dispose()
                     Return sreturn
                 End If
                 sbodyZonderPlaatjes = sbodyfull
@@ -931,12 +933,14 @@ L0:
                     alt_bestand_val.TransferEncoding = transenc
                     If serror <> "" Then
                         sreturn = "Bestand: " & alternateviewbestand & " niet gevonden."
+                        mlk.Dispose()
                         Return sreturn
                     End If
                     alt_bestand_val.ContentId = "alternate-txt"
                     mlk.Body = GetFileContents(alternateviewbestand, serror)
                     If serror <> "" Then
                         sreturn = "Bestand: " & alternateviewbestand & " niet gevonden."
+                        mlk.Dispose()
                         Return sreturn
                     End If
                     mlk.IsBodyHtml = False
@@ -955,6 +959,7 @@ L0:
                         alt_bestand_val_rtf = AlternateView.CreateAlternateViewFromString(GetFileContents(alternateviewbestandrtf, serror), Encoding.ASCII, "text/richtext")
                         If serror <> "" Then
                             sreturn = "Bestand: " & alternateviewbestandrtf & " niet gevonden."
+                            mlk.Dispose()
                             Return sreturn
                         End If
                         alt_bestand_val_rtf.TransferEncoding = transenc
@@ -1016,22 +1021,22 @@ L0:
             If ontvangstbevestiging Then mlk.Headers.Add("Disposition-Notification-To", ssender)
             smtp = New System.Net.Mail.SmtpClient(sserver, iport)
             ' Both clients are created for every send, though only one is used. nbeurt turns False
-            ' after the connect step. Each exit path then disposes both clients once and sets it
-            ' back to True, so FINISH does not dispose them again.
+            ' once both exist, before the connect step. Each exit path then disposes both clients
+            ' once and sets it back to True, so FINISH does not dispose them again.
             gm = New MailKit.Net.Smtp.SmtpClient()
+            nbeurt = False
 720:        If Not usegmexicli Then
                 ' For System.Net.Mail only the SSL flag is set here, and the connection is made in
-                ' Send. MailKit connects now, using StartTlsWhenAvailable on 465 and 587 and no
-                ' TLS on other ports.
+                ' Send. MailKit connects now, with TLS from the start on 465 and STARTTLS on other
+                ' ports whenever the server offers it.
                 If iport = 465 Or iport = 587 Then smtp.EnableSsl = True
             Else
-                If iport = 465 Or iport = 587 Then
-                    gm.Connect(sserver, iport, MailKit.Security.SecureSocketOptions.StartTlsWhenAvailable)
+                If iport = 465 Then
+                    gm.Connect(sserver, iport, MailKit.Security.SecureSocketOptions.SslOnConnect)
                 Else
-                    gm.Connect(sserver, iport, MailKit.Security.SecureSocketOptions.None)
+                    gm.Connect(sserver, iport, MailKit.Security.SecureSocketOptions.StartTlsWhenAvailable)
                 End If
             End If
-            nbeurt = False
             ' Credentials are applied only when both user and password were given through
             ' Multipurpose2, and the domain is used only by NetworkCredential.
             If WW_EMAIL <> "" And USER_EMAIL <> "" Then
@@ -1050,16 +1055,24 @@ L0:
                 End If
             Else
                 If sserver = "mail.vendor.example" Then
+                    ' The account for this server is read from the appSettings of BelsaRio.dll.config
+                    ' beside the library.
+                    instellingen = Configuration.ConfigurationManager.OpenExeConfiguration(Me.GetType().Assembly.Location).AppSettings.Settings
                     If Not usegmexicli Then
-                        smtp.Credentials = New NetworkCredential("mailuser", "PASSWORD_PLACEHOLDER")
+                        smtp.Credentials = New NetworkCredential(instellingen("USER_EMAIL").Value, instellingen("WW_EMAIL").Value)
                     Else
-                        gm.Authenticate("mailuser", "PASSWORD_PLACEHOLDER")
+                        gm.Authenticate(instellingen("USER_EMAIL").Value, instellingen("WW_EMAIL").Value)
                     End If
                 Else
                     If Not usegmexicli Then
 730:                    smtp.Credentials = CredentialCache.DefaultNetworkCredentials
                     Else
-                        gm.Authenticate(CredentialCache.DefaultNetworkCredentials)
+                        ' As System.Net.Mail does, the message goes out without a login when the
+                        ' server has no authentication or refuses the default credentials.
+                        Try
+                            gm.Authenticate(CredentialCache.DefaultNetworkCredentials)
+                        Catch exauth As Exception
+                        End Try
                     End If
                 End If
             End If
@@ -1120,6 +1133,7 @@ L0:
                 sreturn = sreturn & vbCrLf & "delnotnone = " & delnotnone
                 sreturn = sreturn & vbCrLf & "spriority = " & spriority
                 Err.Clear()
+                mlk.Dispose()
                 If Not nbeurt Then
                     Try
                         smtp.Dispose()
@@ -1187,6 +1201,7 @@ L0:
             sreturn = sreturn & vbCrLf & "delnotnone = " & delnotnone
             sreturn = sreturn & vbCrLf & "spriority = " & spriority
             Err.Clear()
+            If Not IsNothing(mlk) Then mlk.Dispose()
             If Not nbeurt Then
                 Try
                     smtp.Dispose()
@@ -1742,12 +1757,12 @@ L0:
         For counter = 0 To Len(s) - 1
             ' And binds tighter than Or, so codes 38 to 122 are kept, plus LF and CR. Everything
             ' else, including the space and "{", becomes a numeric entity. "&" (38) is kept, so
-            ' existing entities survive. Asc gives the value in the system ANSI code page.
-            If Asc(ch(counter)) > 37 And Asc(ch(counter)) < 123 Or Asc(ch(counter)) = 10 Or Asc(ch(counter)) = 13 Then
+            ' existing entities survive. AscW gives the Unicode value.
+            If AscW(ch(counter)) > 37 And AscW(ch(counter)) < 123 Or AscW(ch(counter)) = 10 Or AscW(ch(counter)) = 13 Then
                 sretstring = sretstring & ch(counter)
             Else
                 ' For example, "é" with code 233 gives "&#233;", and a space gives "&#32;".
-                sretstring = sretstring & "&#" & Asc(ch(counter)) & ";"
+                sretstring = sretstring & "&#" & AscW(ch(counter)) & ";"
             End If
         Next
         ch = Nothing
@@ -1833,7 +1848,7 @@ L0:
             Case ".jpeg" : contenttypuit = "image/jpeg"
             Case ".gif" : contenttypuit = "image/gif"
             Case ".png" : contenttypuit = "image/png"
-            Case ".bmp" : contenttypuit = "image/jpeg"
+            Case ".bmp" : contenttypuit = "image/bmp"
             Case ".js" : contenttypuit = "text/javascript"
             Case ".css" : contenttypuit = "text/css"
             Case Else : contenttypuit = "unk"
@@ -1845,7 +1860,7 @@ L0:
             Case ".jpeg" : mediatypuit = "image/jpeg"
             Case ".gif" : mediatypuit = "image/gif"
             Case ".png" : mediatypuit = "image/png"
-            Case ".bmp" : mediatypuit = "image/jpeg"
+            Case ".bmp" : mediatypuit = "image/bmp"
             Case ".js" : mediatypuit = "text/javascript"
             Case ".css" : mediatypuit = "text/css"
             Case Else : mediatypuit = "unk"

@@ -53,7 +53,8 @@ Public Class SmtpTests
         Dim part As MimeKit.MimePart = Assert.Single(message.Attachments.OfType(Of MimeKit.MimePart)())
         Assert.Equal("bijlage.txt", part.FileName)
         Assert.Equal("att.0", part.ContentId)
-        ' Without a login through Multipurpose2, MailKit logs in with the default credentials.
+        ' Without a login through Multipurpose2, MailKit offers the default credentials; the server
+        ' refuses that empty login and the message goes out without one.
         Assert.Equal("", message.Headers("X-Stub-User"))
     End Sub
 

@@ -1,8 +1,8 @@
 ' Stands in for a mail server, for the tests and the README's example: there is none on these
 ' machines. Arguments: a port and a folder. It listens on this machine only, offers AUTH PLAIN and
-' LOGIN on the plain connection and accepts any login, and writes each message it receives into the
-' folder as a .eml file whose first lines, X-Stub-User and X-Stub-Rcpt-To, record the login user and
-' the envelope recipients (RCPT TO).
+' LOGIN on the plain connection and accepts any login with a user name, and writes each message it
+' receives into the folder as a .eml file whose first lines, X-Stub-User and X-Stub-Rcpt-To, record
+' the login user and the envelope recipients (RCPT TO).
 Module Program
     Sub Main(args As String())
         Dim port As Integer = Integer.Parse(args(0))
@@ -12,7 +12,7 @@ Module Program
             Sub(b) b.Endpoint(New IPEndPoint(IPAddress.Loopback, port)).AllowUnsecureAuthentication(True)).Build()
         Dim services As New ComponentModel.ServiceProvider()
         services.Add(New FolderStore(folder))
-        services.Add(New DelegatingUserAuthenticator(Function(user As String, password As String) True))
+        services.Add(New DelegatingUserAuthenticator(Function(user As String, password As String) user <> ""))
         Console.WriteLine("SmtpStub listening on 127.0.0.1:" & port & ", writing to " & folder)
         Dim server As New SmtpServer.SmtpServer(options, services)
         server.StartAsync(CancellationToken.None).Wait()
