@@ -1133,7 +1133,6 @@ L0:
                 sreturn = sreturn & vbCrLf & "delnotnone = " & delnotnone
                 sreturn = sreturn & vbCrLf & "spriority = " & spriority
                 Err.Clear()
-                mlk.Dispose()
                 If Not nbeurt Then
                     Try
                         smtp.Dispose()
@@ -1201,7 +1200,6 @@ L0:
             sreturn = sreturn & vbCrLf & "delnotnone = " & delnotnone
             sreturn = sreturn & vbCrLf & "spriority = " & spriority
             Err.Clear()
-            If Not IsNothing(mlk) Then mlk.Dispose()
             If Not nbeurt Then
                 Try
                     smtp.Dispose()
@@ -1262,6 +1260,9 @@ L0:
             maakbestand(sbody5, maindir & suniek, "body5.txt")
         End If
 FINISH:
+        ' Only a failed send reaches this point with the message still set; disposing it releases
+        ' the attachment files.
+        If Not IsNothing(mlk) Then mlk.Dispose()
         If Not nbeurt Then
             Try
                 smtp.Dispose()
