@@ -759,7 +759,7 @@ L0:
     ''' </summary>
     Public Function verzenden() As String
         Dim smtp As System.Net.Mail.SmtpClient = Nothing
-        Dim gm As MailKit.Net.Smtp.SmtpClient = Nothing
+        Dim mailkitsmtp As MailKit.Net.Smtp.SmtpClient = Nothing
         Dim attachmentresource As System.Net.Mail.LinkedResource = Nothing
         Dim attachment As System.Net.Mail.Attachment = Nothing
         Dim alt_bestand_val As AlternateView = Nothing
@@ -772,14 +772,14 @@ L0:
         Dim lcountreciptje As Long
         Dim laantal As Long
         Dim sreturn As String
-        Dim usegmexicli As Boolean
+        Dim usemailkit As Boolean
 
         ' MailKit is used only when no credential domain and no pickup folder are set.
         ' NetworkCredential with a domain, and pickup-folder delivery, go through System.Net.Mail.
         If DOMEIN_EMAIL <> "" Or Pickupdir <> "" Then
-            usegmexicli = False
+            usemailkit = False
         Else
-            usegmexicli = True
+            usemailkit = True
         End If
 
         Dim sbodyZonderPlaatjes As String
@@ -1023,34 +1023,34 @@ L0:
             ' Both clients are created for every send, though only one is used. nbeurt turns False
             ' once both exist, before the connect step. Each exit path then disposes both clients
             ' once and sets it back to True, so FINISH does not dispose them again.
-            gm = New MailKit.Net.Smtp.SmtpClient()
+            mailkitsmtp = New MailKit.Net.Smtp.SmtpClient()
             nbeurt = False
-720:        If Not usegmexicli Then
+720:        If Not usemailkit Then
                 ' For System.Net.Mail only the SSL flag is set here, and the connection is made in
                 ' Send. MailKit connects now, with TLS from the start on 465 and STARTTLS on other
                 ' ports whenever the server offers it.
                 If iport = 465 Or iport = 587 Then smtp.EnableSsl = True
             Else
                 If iport = 465 Then
-                    gm.Connect(sserver, iport, MailKit.Security.SecureSocketOptions.SslOnConnect)
+                    mailkitsmtp.Connect(sserver, iport, MailKit.Security.SecureSocketOptions.SslOnConnect)
                 Else
-                    gm.Connect(sserver, iport, MailKit.Security.SecureSocketOptions.StartTlsWhenAvailable)
+                    mailkitsmtp.Connect(sserver, iport, MailKit.Security.SecureSocketOptions.StartTlsWhenAvailable)
                 End If
             End If
             ' Credentials are applied only when both user and password were given through
             ' Multipurpose2, and the domain is used only by NetworkCredential.
             If WW_EMAIL <> "" And USER_EMAIL <> "" Then
                 If DOMEIN_EMAIL <> "" Then
-                    If Not usegmexicli Then
+                    If Not usemailkit Then
                         smtp.Credentials = New NetworkCredential(USER_EMAIL, WW_EMAIL, DOMEIN_EMAIL)
                     Else
-                        gm.Authenticate(USER_EMAIL, WW_EMAIL)
+                        mailkitsmtp.Authenticate(USER_EMAIL, WW_EMAIL)
                     End If
                 Else
-                    If Not usegmexicli Then
+                    If Not usemailkit Then
                         smtp.Credentials = New NetworkCredential(USER_EMAIL, WW_EMAIL)
                     Else
-                        gm.Authenticate(USER_EMAIL, WW_EMAIL)
+                        mailkitsmtp.Authenticate(USER_EMAIL, WW_EMAIL)
                     End If
                 End If
             Else
@@ -1058,19 +1058,19 @@ L0:
                     ' The account for this server is read from the appSettings of BelsaRio.dll.config
                     ' beside the library.
                     instellingen = Configuration.ConfigurationManager.OpenExeConfiguration(Me.GetType().Assembly.Location).AppSettings.Settings
-                    If Not usegmexicli Then
+                    If Not usemailkit Then
                         smtp.Credentials = New NetworkCredential(instellingen("USER_EMAIL").Value, instellingen("WW_EMAIL").Value)
                     Else
-                        gm.Authenticate(instellingen("USER_EMAIL").Value, instellingen("WW_EMAIL").Value)
+                        mailkitsmtp.Authenticate(instellingen("USER_EMAIL").Value, instellingen("WW_EMAIL").Value)
                     End If
                 Else
-                    If Not usegmexicli Then
+                    If Not usemailkit Then
 730:                    smtp.Credentials = CredentialCache.DefaultNetworkCredentials
                     Else
                         ' As System.Net.Mail does, the message goes out without a login when the
                         ' server has no authentication or refuses the default credentials.
                         Try
-                            gm.Authenticate(CredentialCache.DefaultNetworkCredentials)
+                            mailkitsmtp.Authenticate(CredentialCache.DefaultNetworkCredentials)
                         Catch exauth As Exception
                         End Try
                     End If
@@ -1092,11 +1092,11 @@ L0:
             suniek = vervangenkarakter(".", "_", vervangenkarakter(":", "_", mlk.GetHashCode().ToString() & Right(bodybestandslocatie, Len(bodybestandslocatie) - Len(maindir)) & Now))
             sbody5 = mlk.Body
 740:        Try
-                If Not usegmexicli Then
+                If Not usemailkit Then
                     smtp.Send(mlk)
                 Else
-                    gm.Send(CType(mlk, MimeKit.MimeMessage))
-                    gm.Disconnect(True)
+                    mailkitsmtp.Send(CType(mlk, MimeKit.MimeMessage))
+                    mailkitsmtp.Disconnect(True)
                 End If
             Catch exsend As Exception
                 sreturn = "Fout bij verzenden op regel 740 " & exsend.Message
@@ -1136,7 +1136,7 @@ L0:
                 If Not nbeurt Then
                     Try
                         smtp.Dispose()
-                        gm.Dispose()
+                        mailkitsmtp.Dispose()
                     Catch exdisp1 As Exception
                     End Try
                     nbeurt = True
@@ -1154,7 +1154,7 @@ L0:
             If Not nbeurt Then
                 Try
                     smtp.Dispose()
-                    gm.Dispose()
+                    mailkitsmtp.Dispose()
                 Catch exdisp2 As Exception
                 End Try
                 nbeurt = True
@@ -1203,7 +1203,7 @@ L0:
             If Not nbeurt Then
                 Try
                     smtp.Dispose()
-                    gm.Dispose()
+                    mailkitsmtp.Dispose()
                 Catch exdisp3 As Exception
                 End Try
                 nbeurt = True
@@ -1266,7 +1266,7 @@ FINISH:
         If Not nbeurt Then
             Try
                 smtp.Dispose()
-                gm.Dispose()
+                mailkitsmtp.Dispose()
             Catch exdisp4 As Exception
             End Try
             nbeurt = True
