@@ -767,8 +767,8 @@ L0:
         Dim alt_bestand_val_rtf As AlternateView = Nothing
         Dim x() As String = Nothing
         Dim l3 As Long
-        Dim lstart As Long
-        Dim string2() As String = Nothing
+        Dim lcountaliasrecip As Long
+        Dim saliassen() As String = Nothing
         Dim lcountreciptje As Long
         Dim laantal As Long
         Dim sreturn As String
@@ -824,14 +824,14 @@ L0:
 70:         senderobj = New MailAddress(ssender, aliassender)
 80:
 90:         splitargs(x, lcountreciptje, ";", srecip)
-100:        splitargs(string2, lstart, ";", aliasrecip)
-110:        aliasreciptje = New MailAddress(x(0), alsbestaatindex(string2, 0, lstart))
+100:        splitargs(saliassen, lcountaliasrecip, ";", aliasrecip)
+110:        aliasreciptje = New MailAddress(x(0), alsbestaatindex(saliassen, 0, lcountaliasrecip))
 120:        mlk = New System.Net.Mail.MailMessage(senderobj, aliasreciptje)
             ' The body encoding follows the encoding used to read the files.
             mlk.BodyEncoding = inleesbestandconversie
             If lcountreciptje > 1 Then
                 For i = 1 To lcountreciptje - 1
-                    aliasreciptje = New MailAddress(x(i), alsbestaatindex(string2, i, lstart))
+                    aliasreciptje = New MailAddress(x(i), alsbestaatindex(saliassen, i, lcountaliasrecip))
                     mlk.To.Add(aliasreciptje)
                 Next
             End If
@@ -858,11 +858,11 @@ L0:
             End If
 390:        If Len(scc) > 0 Then
 400:            splitargs(x, laantal, ";", scc)
-410:            splitargs(string2, l3, ";", saliascc)
+410:            splitargs(saliassen, l3, ";", saliascc)
 430:            If laantal > 0 Then
 440:
 450:            For i = 0 To laantal - 1
-460:                aliasreciptje = New MailAddress(x(i), alsbestaatindex(string2, i, l3))
+460:                aliasreciptje = New MailAddress(x(i), alsbestaatindex(saliassen, i, l3))
 470:                mlk.CC.Add(aliasreciptje)
 480:
                 Next
@@ -873,10 +873,10 @@ L0:
             sbcclijst = ""
 510:        If Len(sbcc) > 0 Then
 520:            splitargs(x, laantal, ";", sbcc)
-530:            splitargs(string2, l3, ";", saliasbcc)
+530:            splitargs(saliassen, l3, ";", saliasbcc)
 550:            If laantal > 0 Then
 560:                For i = 0 To laantal - 1
-570:                    aliasreciptje = New MailAddress(x(i), alsbestaatindex(string2, i, l3))
+570:                    aliasreciptje = New MailAddress(x(i), alsbestaatindex(saliassen, i, l3))
                         sbcclijst = sbcclijst & "<" & x(i) & ">, "
 580:                    mlk.Bcc.Add(aliasreciptje)
 590:
@@ -1162,8 +1162,8 @@ L0:
 770:        alt_bestand_val_html = Nothing
 780:        x = Nothing
 790:        x = Nothing
-800:        string2 = Nothing
-810:        string2 = Nothing
+800:        saliassen = Nothing
+810:        saliassen = Nothing
 820:        smtp = Nothing
 830:        aliasreciptje = Nothing
 840:        senderobj = Nothing
