@@ -802,7 +802,7 @@ L0:
         Dim serror As String
         Dim aliasreciptje As MailAddress
         Dim senderobj As MailAddress
-        Dim mlk As System.Net.Mail.MailMessage
+        Dim mlk As System.Net.Mail.MailMessage = Nothing
         Dim sbcclijst As String
         Dim sbodyfull As String
         Dim smediatype As String
