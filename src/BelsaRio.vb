@@ -1161,9 +1161,7 @@ L0:
             End If
 770:        alt_bestand_val_html = Nothing
 780:        x = Nothing
-790:        x = Nothing
 800:        saliassen = Nothing
-810:        saliassen = Nothing
 820:        smtp = Nothing
 830:        aliasreciptje = Nothing
 840:        senderobj = Nothing
