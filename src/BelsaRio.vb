@@ -1520,12 +1520,7 @@ FINISH:
     End Function
 
     Private Function xUCase(ByVal s As String) As String
-        Dim xs As String
-        Dim ss As String
-        xs = ""
-        ss = s.ToString
-        xs = UCase(ss)
-        Return xs
+        Return UCase(s)
     End Function
 
     ''' <summary>
@@ -1544,9 +1539,7 @@ FINISH:
     End Function
 
     Private Function eerstepositievan(ByVal soorsprong As String, ByVal s As String) As Long
-        Dim l As Long
-        l = cnullong(InStr(1, soorsprong, s))
-        Return l
+        Return cnullong(InStr(1, soorsprong, s))
     End Function
 
     ''' <summary>
@@ -1875,13 +1868,7 @@ L0:
         Dim rx As Regex
         rx = New Regex("\.[^.]*\z")
         extensieuit = rx.Match(s).ToString
-        Dim xx As Object
-        Dim rr As String
-        xx = extensieuit
-        rr = CStr(cnul(xx))
-        extensieuit = xx
-
-        If rr = "" Then extensieuit = ".1"
+        If extensieuit = "" Then extensieuit = ".1"
     End Function
 
     Private Function Crypt(ByVal s As String) As String
@@ -2185,13 +2172,11 @@ L0:
     Private Function ophogengetal2(ByVal m As Match) As String
         Dim s As String
         Dim limbo As String
-        Dim scorrect As String
         s = m.ToString()
         limbo = Right(s, 1)
         s = Left(s, Len(s) - 1)
         If s.Length > 4 Then
-            scorrect = 0 - 1
-            Return scorrect & limbo
+            Return -1 & limbo
         Else
             Return s & limbo
         End If
