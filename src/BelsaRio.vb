@@ -1690,15 +1690,15 @@ L0:
     ''' <summary>
     ''' FileInfo.Exists is False for a folder.
     ''' </summary>
-    Private Function DetermineIfFileExists(ByVal sDirName As String) As Boolean
-        Dim di As FileInfo
-        di = New FileInfo(sDirName)
-        If Not (di.Exists) Then
+    Private Function DetermineIfFileExists(ByVal sFileName As String) As Boolean
+        Dim fi As FileInfo
+        fi = New FileInfo(sFileName)
+        If Not (fi.Exists) Then
             DetermineIfFileExists = False
         Else
             DetermineIfFileExists = True
         End If
-        di = Nothing
+        fi = Nothing
     End Function
     Private Function DetermineIfDirectoryExists(ByVal sDirName As String) As Boolean
         Dim di As DirectoryInfo
