@@ -2039,9 +2039,9 @@ L0:
             s = sbody
             x = rx.Split(s, 2)
 
-            Dim uitstagezet As String
-            uitstagezet = Left(sbody, Len(sbody) - Len(x(1)))
-            uitstagezet = Right(uitstagezet, Len(uitstagezet) - Len(x(0)))
+            Dim bodytag As String
+            bodytag = Left(sbody, Len(sbody) - Len(x(1)))
+            bodytag = Right(bodytag, Len(bodytag) - Len(x(0)))
 
             y2 = rx2.Split(x(1), 2)
             Dim rechts As String
@@ -2052,7 +2052,7 @@ L0:
             ' "<span> " and " </span>" added below close the first and last of these.
             s = rx3.Replace(y2(0), AddressOf plaatsspans)
 
-            s = uitstagezet & voorbod & "<span> " & s & " </span> " & afterbod & rechts
+            s = bodytag & voorbod & "<span> " & s & " </span> " & afterbod & rechts
 
             ' Removes the empty pairs the wrapping leaves between adjacent tags; pairs holding
             ' only whitespace become a single space.
